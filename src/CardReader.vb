@@ -95,6 +95,7 @@ Public Class Card
             Return _Titel
         End Get
         Set(ByVal Value As String)
+            _Titel = Value
         End Set
     End Property
     Public Property GebDatum() As String
@@ -378,8 +379,11 @@ Public Class CardReader
             If err Then _card.KartenTyp = Card.CardType.None
         Catch ex As Exception
             _card.KartenTyp = Card.CardType.None
-            _card.Fehler = "Fehler beim Lesen der Daten"
-            _card.Code = Card.READ_ERROR
+            ' A step that failed with its own code keeps it.
+            If _card.Code = 0 Then
+                _card.Fehler = "Fehler beim Lesen der Daten"
+                _card.Code = Card.READ_ERROR
+            End If
             ' CloseForm is skipped here so the dialog stays open showing the message.
             _statusForm.ShowError(ex.Message)
             Return

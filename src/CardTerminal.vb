@@ -11,7 +11,7 @@ Partial Public Class CardTerminal
     Private Declare Sub copymemory Lib "kernel32" Alias "RtlMoveMemory" (ByVal hpvDest As Integer, ByVal hpvSource As Integer, ByVal cbCopy As Integer)
 
     Private Delegate Function Init(ByVal ctn As Integer, ByVal port As Integer) As Byte
-    Private Delegate Function Data(ByVal ctn As Integer, ByRef dad As Integer, ByRef sad As Integer, ByVal lenc As Integer, ByVal cmd As Integer, ByRef lenr As Integer, ByVal resp As Integer) As Byte
+    Private Delegate Function Data(ByVal ctn As Integer, ByRef dad As Integer, ByRef sad As Integer, ByVal lenc As Integer, ByVal cmd As IntPtr, ByRef lenr As Integer, ByVal resp As IntPtr) As Byte
     Private Delegate Function Close(ByVal ctn As Integer) As Byte
 
     ''' <summary>
@@ -52,11 +52,11 @@ Partial Public Class CardTerminal
 
         Return CByte(ret)
     End Function
-    Function VarPtr(ByVal e As Object) As Integer
+    Function VarPtr(ByVal e As Object) As IntPtr
         Dim GC As GCHandle = GCHandle.Alloc(e, GCHandleType.Pinned)
-        Dim GCH As Integer = GC.AddrOfPinnedObject.ToInt32
+        Dim GCH As IntPtr = GC.AddrOfPinnedObject
         GC.Free()
-        Return CInt(GCH)
+        Return GCH
     End Function
     Enum enMode
         Mobil = 0

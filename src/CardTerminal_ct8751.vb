@@ -64,7 +64,7 @@ Public Class CardTerminal_ct8751
     Public Sub WriteIni(ByVal pfad As String)
         Dim Ini As New INIDatei
         Ini.Pfad = pfad
-        Ini.WertSchreiben("Versichertenkarte", CStr(Me.Fehler), Me.Fehler.GetGetMethod.Invoke(Me, Reflection.BindingFlags.GetProperty, Nothing, Nothing, Nothing).ToString())
+        Ini.WertSchreiben("Versichertenkarte", CStr(Me.Fehler), Me.GetType().GetProperty("Fehler").GetGetMethod.Invoke(Me, Reflection.BindingFlags.GetProperty, Nothing, Nothing, Nothing).ToString())
     End Sub
 
     Public Sub InitReader()

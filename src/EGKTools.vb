@@ -81,7 +81,6 @@ Class EGKTools
 
     Private Shared Function getXMLDocument(ByVal data As Byte()) As XmlDocument
         Dim sb As System.Text.StringBuilder
-        Dim length As Long
         Dim sr As StreamReader
         Dim doc As XmlDocument
         Dim ms As New System.IO.MemoryStream()
@@ -97,18 +96,15 @@ Class EGKTools
         'GZIP zum Lesen vorbereiten
         ms.Position = 0
         Dim gzipis As New GZipInputStream(ms)
-        length = gzipis.Length
         sb = New System.Text.StringBuilder()
 
         'kompletten Stream durchgehen und zu String zusammenfügen
 
-        While gzipis.Available > 0
-            Try
-                ' Each decompressed byte becomes one character. Read errors are dropped, and only
-                ' Available ends the loop.
-                sb.Append(Chr(gzipis.ReadByte()))
-            Catch
-            End Try
+        ' Each decompressed byte becomes one character, up to the end of the stream.
+        Dim zeichen As Integer = gzipis.ReadByte()
+        While zeichen >= 0
+            sb.Append(Chr(zeichen))
+            zeichen = gzipis.ReadByte()
         End While
         gzipis.Close()
 
