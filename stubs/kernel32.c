@@ -1,8 +1,8 @@
 /* Stand-in for the two kernel32 functions that CardTerminal calls, LoadLibrary and
    GetProcAddress, over dlopen and dlsym, built as libkernel32.so for Mono's Lib "kernel32".
    CardTerminal keeps the module handle in an Integer, so the handle is an index into a table of
-   dlopen handles; 0 means failure, and a library loaded again gets
-   the handle it has, as with LoadLibrary. */
+   dlopen handles; 0 means failure, and a library loaded again gets the handle it has, as with
+   LoadLibrary. */
 #include <dlfcn.h>
 
 static void *modules[64];
