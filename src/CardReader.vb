@@ -309,6 +309,7 @@ Public Class CardReader
     '---------------------------------------------------------------------------
     Public Function ReadCard(ByVal ctapi As String, ByVal ctn As Integer, ByVal port As Integer) As Card
         Me.ctapi = ctapi
+        _card = New Card()
         ' With an empty DLL name nothing is read, and the returned Card keeps KartenTyp None and
         ' Code 0.
         If Me.ctapi > "" Then
@@ -338,8 +339,8 @@ Public Class CardReader
         Dim err As Boolean = False
         Try
             ' The worker starts before ShowDialog is called, so it waits until the dialog is
-            ' visible before posting status messages to it.
-            While Not _statusForm.Visible
+            ' assigned and visible before posting status messages to it.
+            While _statusForm Is Nothing OrElse Not _statusForm.Visible
                 System.Threading.Thread.Sleep(100)
             End While
             ' Reader initialisieren
@@ -389,9 +390,7 @@ Public Class CardReader
             Return
         Finally
             ' Reader schließen
-            If Not err Then
-                CloseReader()
-            End If
+            CloseReader()
         End Try
 
         _statusForm.CloseForm()

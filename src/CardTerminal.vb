@@ -42,8 +42,12 @@ Partial Public Class CardTerminal
         Dim params As Object()
         Dim tmp As Byte() = New Byte(1) {}
         proc = GetProcAddress(ModuleHandle, "CT_data")
-        params = New Object() {ctn, dad, sad, lenc, VarPtr(cmd), lenr, VarPtr(resp)}
+        ' cmd and resp stay pinned until the DLL has returned.
+        Dim pinCmd As GCHandle = GCHandle.Alloc(cmd, GCHandleType.Pinned), pinResp As GCHandle = GCHandle.Alloc(resp, GCHandleType.Pinned)
+        params = New Object() {ctn, dad, sad, lenc, pinCmd.AddrOfPinnedObject, lenr, pinResp.AddrOfPinnedObject}
         ret = Marshal.GetDelegateForFunctionPointer(proc, GetType(Data)).DynamicInvoke(params)
+        pinCmd.Free()
+        pinResp.Free()
 
         ' DynamicInvoke writes ByRef results back into the params array, not into the local
         ' variables, so the returned length must be read from params(5). dad and sad are not read
@@ -121,14 +125,16 @@ Partial Public Class CardTerminal
         ' Lets pending window messages run between the blocking terminal calls, so UI handlers can
         ' run while a request is in progress.
         DoEvents()
+        ' The offset goes into a copy, so the caller's array, for Request(CommandListEnumeration)
+        ' the shared CommandCollection array, keeps its bytes.
+        cmd = cmd.Clone()
         Do
             DoEvents()
             tmp = New Byte(2048) {}
+            lenr = 2048
             If Not data Is Nothing Then
-                ' Writes into the caller's array. For Request(CommandListEnumeration) that is the
-                ' shared CommandCollection array, so the change persists for later requests.
                 ' Example: 300 bytes collected gives 1 and 44.
-                cmd(2) = CByte(data.Length / 256)   'SW1
+                cmd(2) = CByte(data.Length \ 256)   'SW1
                 cmd(3) = CByte(data.Length Mod 256)
             End If
 
@@ -158,8 +164,8 @@ Partial Public Class CardTerminal
             array1 = New Byte(array2.Length - 1) {}
             offset = 0
         Else
-            offset = array1.Length + 1
-            Array.Resize(array1, array1.Length + array2.Length + 1)
+            offset = array1.Length
+            Array.Resize(array1, array1.Length + array2.Length)
         End If
         For i As Integer = 0 To array2.Length - 1
             array1(i + offset) = array2(i)

@@ -87,7 +87,7 @@ Public Class CardTerminal_ct8751
         Try
             ' Exceptions from the DLL call are swallowed; only CLOSE_ERROR in Fehler shows that
             ' closing failed.
-            CT_close(Me._ctn)
+            If CT_close(Me._ctn) <> 0 Then Me._Fehler = CLOSE_ERROR
         Catch ex As Exception
             Me._Fehler = CLOSE_ERROR
         End Try

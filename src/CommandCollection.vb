@@ -4,9 +4,8 @@
 ''' </summary>
 Public Class CommandCollection
     ''' <summary>
-    ''' These arrays are shared and handed out by reference. CardTerminal.Request overwrites bytes 2
-    ''' and 3 of the array it receives, so that change carries over to every later use of the same
-    ''' command.
+    ''' These arrays are shared and handed out by reference. CardTerminal.Request sets bytes 2 and 3
+    ''' in a copy, so every use of a command sends the bytes given here.
     ''' </summary>
     Private Shared cmdReset As Byte() = New Byte() {&H20, 17, 0, 0, 0}
     Private Shared cmdInsert As Byte() = New Byte() {&H20, 18, 1, 0, 1, 1}

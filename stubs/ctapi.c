@@ -57,13 +57,20 @@ static IS8 answer(const char *name, IU8 sw1, IU8 sw2, IU16 *lenr, IU8 *resp)
     return OK;
 }
 
+/* A terminal number stays taken from CT_init until CT_close. */
+static char opened[65536];
+
 IS8 CT_init(IU16 ctn, IU16 pn)
 {
+    if (opened[ctn])
+        return ERR_INVALID;
+    opened[ctn] = 1;
     return OK;
 }
 
 IS8 CT_close(IU16 ctn)
 {
+    opened[ctn] = 0;
     return OK;
 }
 

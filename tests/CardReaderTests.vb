@@ -88,7 +88,8 @@ Public Class CardReaderTests
 
     <Fact>
     Public Sub KvkUeberCtApiDll()
-        Dim c = Lies("libctapi.so", IO.Path.Combine(Karten, "kvk"))
+        Dim leser As New Global.CardReader.CardReader()
+        Dim c = Lies("libctapi.so", IO.Path.Combine(Karten, "kvk"), leser:=leser)
         Assert.Equal(Global.CardReader.Card.CardType.KVK, c.KartenTyp)
         Assert.Equal("Dr.", c.Titel)
         Assert.Equal("von", c.Namenszusatz)
@@ -98,6 +99,11 @@ Public Class CardReaderTests
         Assert.Equal("123456789012", c.VersNummer)
         Assert.Equal("10001", c.Status)
         Assert.Equal("12/29", c.Gueltigkeit)
+
+        ' A second read with the same CardReader gives a new Card and leaves the first as it was.
+        Dim egk = Lies("libctapi.so", IO.Path.Combine(Karten, "egk"), leser:=leser)
+        Assert.Equal(Global.CardReader.Card.CardType.KVK, c.KartenTyp)
+        Assert.Equal("", egk.VersKennnummer)
     End Sub
 
     <Fact>
@@ -154,6 +160,8 @@ Public Class CardReaderTests
         Dim c = Lies("libctapi.so", IO.Path.Combine(Karten, "keine"), klick:="Abbrechen")
         Assert.Equal(Global.CardReader.Card.CardType.None, c.KartenTyp)
         Assert.Equal(0, c.Code)
+        ' The cancelled read has closed the terminal, so the next read can open it.
+        Assert.Equal(Global.CardReader.Card.CardType.KVK, Lies("libctapi.so", IO.Path.Combine(Karten, "kvk")).KartenTyp)
     End Sub
 
     <Fact>
