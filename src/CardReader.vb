@@ -339,8 +339,8 @@ Public Class CardReader
         Dim err As Boolean = False
         Try
             ' The worker starts before ShowDialog is called, so it waits until the dialog is
-            ' assigned and visible before posting status messages to it.
-            While _statusForm Is Nothing OrElse Not _statusForm.Visible
+            ' assigned, visible and has its window handle before posting status messages to it.
+            While _statusForm Is Nothing OrElse Not _statusForm.Visible OrElse Not _statusForm.IsHandleCreated
                 System.Threading.Thread.Sleep(100)
             End While
             ' Reader initialisieren
