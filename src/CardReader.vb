@@ -1,4 +1,3 @@
-#Region "Mimik-Klasse: Card für den Rückgabedatensatz des Lesevorgangs"
 Public Class Card
     Public Const INIT_ERROR As Integer = 9
     Public Const READ_ERROR As Integer = 10
@@ -288,9 +287,7 @@ Public Class Card
         Next
     End Sub
 End Class
-#End Region
 
-#Region "Teilmenge der Klasse: CardReader wird vollständig in Kartenleser_api übernommen"
 Public Class CardReader
     Private _card As Card = New Card(), _modus As Integer = -1, ctapi As String = ""
     Private _statusForm As frmProcess = New frmProcess()
@@ -596,4 +593,3 @@ Public Class CardReader
         End If
     End Function
 End Class
-#End Region
