@@ -447,15 +447,15 @@ Public Class CardReader
             If response(0) = 149 Then
                 ' Modus is -1 until a reset succeeds, then 0 for mobile and 1 for stationary.
                 _terminal.modus = CardTerminal.enMode.Mobil
-                _modus = 0
+                _modus = CardTerminal.enMode.Mobil
             Else
                 _terminal.Modus = CardTerminal.enMode.Stationaer
-                _modus = 1
+                _modus = CardTerminal.enMode.Stationaer
             End If
             success = True
         Else
             If ctapi = "ct8751.dll" Then
-                _terminal.Fehler = 13
+                _terminal.Fehler = CardTerminal_ct8751.RESET_ERROR
             End If
             Throw New Exception("Es ist ein Fehler beim Zurücksetzen des Kartenlesers aufgetreten.")
         End If

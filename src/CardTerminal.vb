@@ -67,10 +67,7 @@ Partial Public Class CardTerminal
         Stationaer = 1
     End Enum
 
-    ''' <summary>
-    ''' 1 is enMode.Stationaer.
-    ''' </summary>
-    Private _Modus As enMode = 1
+    Private _Modus As enMode = enMode.Stationaer
     Private _ctn As Integer = 0
     Private _port As Integer = 0
 

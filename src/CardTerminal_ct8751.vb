@@ -69,15 +69,14 @@ Public Class CardTerminal_ct8751
 
     Public Sub InitReader()
         If Me.Port = 0 Then
-            ' Same value as INIT_ERROR.
-            Me._Fehler = 2
+            Me._Fehler = INIT_ERROR
             Throw New Exception("Es ist ein Fehler beim Initialisieren des Kartenlesers aufgetreten: Kein " & _
                                 "Port angegeben.")
         Else
             ' CT_init returns 0 on success. Any other code is recorded only as INIT_ERROR, and the
             ' code itself is not kept.
             If CT_init(Me._ctn, Me.Port) <> 0 Then
-                Me._Fehler = 2
+                Me._Fehler = INIT_ERROR
                 Throw New Exception("Es ist ein Fehler beim Initialisieren des Kartenlesers aufgetreten.")
             End If
         End If
