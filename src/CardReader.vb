@@ -473,7 +473,7 @@ Public Class CardReader
             If data.Length > 1 Then
                 ' Both status bytes are packed into one number, so SW1 SW2 = 90 00 gives 144 * 256
                 ' + 0 = 36864 and 90 01 gives 36865.
-                result = CInt(data(0)) * 256 + CInt(data(1))
+                result = data(0) * 256 + data(1)
 
                 ' The second status byte tells the card type: 00 means KVK and 01 means eGK.
                 If (result = 36864) Then ' SW1 SW2 = 9000 -> RICHTIG
@@ -547,10 +547,9 @@ Public Class CardReader
 
         Dim result As Integer = -1
         Do
-            Dim data() As Byte = Nothing
-            data = _terminal.Request(CommandCollection.CommandListEnumeration.RemoveCard)
+            Dim data() As Byte = _terminal.Request(CommandCollection.CommandListEnumeration.RemoveCard)
             If data.Length > 1 Then
-                result = CInt(data(0)) * 256 + CInt(data(1))
+                result = data(0) * 256 + data(1)
             End If
 
             ' On a mobile terminal this returns True on the first pass, whatever the response is.
@@ -568,10 +567,9 @@ Public Class CardReader
         If _terminal.Modus = CardTerminal.enMode.Stationaer Then Return True
 
         Dim result As Integer
-        Dim data() As Byte = Nothing
-        data = _terminal.Request(CommandCollection.CommandListEnumeration.RemoveData)
+        Dim data() As Byte = _terminal.Request(CommandCollection.CommandListEnumeration.RemoveData)
         If data.Length > 1 Then
-            result = CInt(data(0)) * 256 + CInt(data(1))
+            result = data(0) * 256 + data(1)
         End If
         If result = 36864 Then ' SW1 SW2 = 9000 -> RICHTIG
             Return True

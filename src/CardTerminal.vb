@@ -40,7 +40,6 @@ Partial Public Class CardTerminal
         Dim proc As IntPtr
         Dim ret As Object
         Dim params As Object()
-        Dim tmp As Byte() = New Byte(1) {}
         proc = GetProcAddress(ModuleHandle, "CT_data")
         ' cmd and resp stay pinned until the DLL has returned.
         Dim pinCmd As GCHandle = GCHandle.Alloc(cmd, GCHandleType.Pinned), pinResp As GCHandle = GCHandle.Alloc(resp, GCHandleType.Pinned)
@@ -104,10 +103,7 @@ Partial Public Class CardTerminal
     End Property
 
     Public Function Request(ByVal cmd As CommandCollection.CommandListEnumeration) As Byte()
-        Dim ret As Integer
-        Dim data As Byte() = Nothing
-        data = Me.Request(CommandCollection.Command(cmd), CommandCollection.DefaultTarget(cmd))
-        Return data
+        Return Me.Request(CommandCollection.Command(cmd), CommandCollection.DefaultTarget(cmd))
     End Function
 
     ''' <summary>
@@ -135,9 +131,7 @@ Partial Public Class CardTerminal
                 cmd(3) = CByte(data.Length Mod 256)
             End If
 
-            Dim d As Integer = dest
-            Dim s As Integer = 2
-            res = Me.CT_data(_ctn, d, s, cmd.Length, cmd, lenr, tmp)
+            res = Me.CT_data(_ctn, dest, 2, cmd.Length, cmd, lenr, tmp)
             DoEvents()
             If res <> 0 Then
                 ' A failed call adds no answer bytes.

@@ -1,5 +1,3 @@
-Imports ICSharpCode.SharpZipLib.GZip
-Imports System.Runtime.InteropServices
 ''' <summary>
 ''' Bound directly to CT8751.dll. Failures are recorded in Fehler with the constants below, and each
 ''' request is sent once, without CardTerminal's follow-up loop.
@@ -64,7 +62,7 @@ Public Class CardTerminal_ct8751
     Public Sub WriteIni(ByVal pfad As String)
         Dim Ini As New INIDatei
         Ini.Pfad = pfad
-        Ini.WertSchreiben("Versichertenkarte", CStr(Me.Fehler), Me.GetType().GetProperty("Fehler").GetGetMethod.Invoke(Me, Reflection.BindingFlags.GetProperty, Nothing, Nothing, Nothing).ToString())
+        Ini.WertSchreiben("Versichertenkarte", CStr(Me.Fehler), Me.Fehler.ToString())
     End Sub
 
     Public Sub InitReader()
@@ -92,10 +90,7 @@ Public Class CardTerminal_ct8751
         End Try
     End Sub
     Public Function Request(ByVal cmd As CommandCollection.CommandListEnumeration) As Byte()
-        Dim ret As Integer
-        Dim data As Byte() = Nothing
-        data = Me.Request(CommandCollection.Command(cmd), CommandCollection.DefaultTarget(cmd))
-        Return data
+        Return Me.Request(CommandCollection.Command(cmd), CommandCollection.DefaultTarget(cmd))
     End Function
 
     ''' <summary>

@@ -1,5 +1,3 @@
-Imports System.Text
-Imports System.IO
 Imports ICSharpCode.SharpZipLib.GZip
 
 Imports System.Xml
@@ -81,7 +79,6 @@ Class EGKTools
 
     Private Shared Function getXMLDocument(ByVal data As Byte()) As XmlDocument
         Dim sb As System.Text.StringBuilder
-        Dim sr As StreamReader
         Dim doc As XmlDocument
         Dim ms As New System.IO.MemoryStream()
 
@@ -89,8 +86,7 @@ Class EGKTools
         For i As Integer = 2 To (data.Length - 5) Step 1
             ' Skips the first two and the last four bytes. With 100 bytes, indices 2 to 95 (94
             ' bytes) go to the gzip stream.
-            Dim b As Byte = data(i)
-            ms.WriteByte(b)
+            ms.WriteByte(data(i))
         Next
 
         'GZIP zum Lesen vorbereiten

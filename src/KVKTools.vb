@@ -17,53 +17,53 @@ Friend Class KVKTools
             For iPos = 0 To data.Length - 3
                 ' A tag counts only when followed by a one-byte length below &H80.
                 If data(iPos) = &H80 And data(iPos + 1) < &H80 Then
-                    card.Kasse = (getItem(data, iPos))
+                    card.Kasse = getItem(data, iPos)
                 End If
                 If data(iPos) = &H81 And data(iPos + 1) < &H80 Then
-                    card.IK = (getItem(data, iPos))
+                    card.IK = getItem(data, iPos)
                 End If
                 If data(iPos) = &H8F And data(iPos + 1) < &H80 Then
-                    card.VersKennnummer = (getItem(data, iPos))
+                    card.VersKennnummer = getItem(data, iPos)
                 End If
                 If data(iPos) = &H82 And data(iPos + 1) < &H80 Then
-                    card.VersNummer = (getItem(data, iPos))
+                    card.VersNummer = getItem(data, iPos)
                 End If
                 If data(iPos) = &H83 And data(iPos + 1) < &H80 Then
-                    card.Status = (getItem(data, iPos))
+                    card.Status = getItem(data, iPos)
                 End If
                 If data(iPos) = &H90 And data(iPos + 1) < &H80 Then
-                    card.StatusErgaenzung = (getItem(data, iPos))
+                    card.StatusErgaenzung = getItem(data, iPos)
                 End If
                 If data(iPos) = &H84 And data(iPos + 1) < &H80 Then
-                    card.Titel = (getItem(data, iPos))
+                    card.Titel = getItem(data, iPos)
                 End If
                 If data(iPos) = &H85 And data(iPos + 1) < &H80 Then
-                    card.Vorname = (getItem(data, iPos))
+                    card.Vorname = getItem(data, iPos)
                 End If
                 If data(iPos) = &H86 And data(iPos + 1) < &H80 Then
-                    card.Namenszusatz = (getItem(data, iPos))
+                    card.Namenszusatz = getItem(data, iPos)
                 End If
                 If data(iPos) = &H87 And data(iPos + 1) < &H80 Then
-                    card.Nachname = (getItem(data, iPos))
+                    card.Nachname = getItem(data, iPos)
                 End If
                 If data(iPos) = &H88 And data(iPos + 1) < &H80 Then
                     ' An unreadable birth date formats Date's default value as 01.01.0001.
-                    card.GebDatum = Format(getKVKDate((getItem(data, iPos))), "dd.MM.yyyy")
+                    card.GebDatum = Format(getKVKDate(getItem(data, iPos)), "dd.MM.yyyy")
                 End If
                 If data(iPos) = &H89 And data(iPos + 1) < &H80 Then
-                    card.Strasse = (getItem(data, iPos))
+                    card.Strasse = getItem(data, iPos)
                 End If
                 If data(iPos) = &H8A And data(iPos + 1) < &H80 Then
-                    card.Land = (getItem(data, iPos))
+                    card.Land = getItem(data, iPos)
                 End If
                 If data(iPos) = &H8B And data(iPos + 1) < &H80 Then
-                    card.PLZ = (getItem(data, iPos))
+                    card.PLZ = getItem(data, iPos)
                 End If
                 If data(iPos) = &H8C And data(iPos + 1) < &H80 Then
-                    card.Ort = (getItem(data, iPos))
+                    card.Ort = getItem(data, iPos)
                 End If
                 If data(iPos) = &H8D And data(iPos + 1) < &H80 Then
-                    Dim dt As Date = getKVKDate((getItem(data, iPos)))
+                    Dim dt As Date = getKVKDate(getItem(data, iPos))
                     ' Nothing here means Date.MinValue, so an unparsed expiry leaves Gueltigkeit
                     ' unset. A valid expiry prints as MM/yy.
                     If dt <> Nothing Then
