@@ -360,7 +360,7 @@ Public Class CardReader
             If Not err Then
                 err = Not ReadCard()
             End If
-            ' Daten dekodieren
+            ' Daten löschen
             If Not err Then
                 err = Not RemoveData()
             End If
@@ -446,7 +446,7 @@ Public Class CardReader
 
             If response(0) = 149 Then
                 ' Modus is -1 until a reset succeeds, then 0 for mobile and 1 for stationary.
-                _terminal.modus = CardTerminal.enMode.Mobil
+                _terminal.Modus = CardTerminal.enMode.Mobil
                 _modus = CardTerminal.enMode.Mobil
             Else
                 _terminal.Modus = CardTerminal.enMode.Stationaer
@@ -519,20 +519,20 @@ Public Class CardReader
         _statusForm.ShowMessage("Kartendaten werden gelesen.")
 
         Try
-            ' Dienstanbieter
-            Dim dataDA() As Byte
-            ' Geschützte Versichertendaten
-            Dim dataGV() As Byte
+            ' Persönliche Versichertendaten, bei der KVK die ganze Datei
+            Dim dataPD() As Byte
+            ' Allgemeine Versicherungsdaten
+            Dim dataVD() As Byte
             Select Case _card.KartenTyp
                 Case Card.CardType.KVK
-                    dataDA = _terminal.Request(CommandCollection.CommandListEnumeration.ReadKVK)
-                    KVKTools.Fill(_card, dataDA)
+                    dataPD = _terminal.Request(CommandCollection.CommandListEnumeration.ReadKVK)
+                    KVKTools.Fill(_card, dataPD)
                 ' An eGK needs two reads, and both results are filled into the same Card object.
                 Case Card.CardType.EGK
-                    dataDA = _terminal.Request(CommandCollection.CommandListEnumeration.ReadEGK1)
-                    dataGV = _terminal.Request(CommandCollection.CommandListEnumeration.ReadEGK2)
-                    EGKTools.Fill(_card, dataDA)
-                    EGKTools.Fill(_card, dataGV)
+                    dataPD = _terminal.Request(CommandCollection.CommandListEnumeration.ReadEGK1)
+                    dataVD = _terminal.Request(CommandCollection.CommandListEnumeration.ReadEGK2)
+                    EGKTools.Fill(_card, dataPD)
+                    EGKTools.Fill(_card, dataVD)
             End Select
         Catch ex As Exception
             _card.Fehler = "Fehler beim Einlesen der Kartendaten."

@@ -18,7 +18,7 @@ Partial Public Class CardTerminal
     ''' The export is looked up again on every call. GetProcAddress matches names case-sensitively,
     ''' so "CT_init" must be spelled exactly as the DLL exports it.
     ''' </summary>
-    Private Function CT_Init(ByVal ctn As Integer, ByVal port As Integer) As Byte
+    Private Function CT_init(ByVal ctn As Integer, ByVal port As Integer) As Byte
         Dim proc As IntPtr
         Dim ret As Object
         proc = GetProcAddress(ModuleHandle, "CT_init")
@@ -84,7 +84,7 @@ Partial Public Class CardTerminal
 
         ' Returns the raw CT_init code unchecked. CardTerminal_ct8751 treats anything but 0 as
         ' failure.
-        Return Me.CT_Init(Me._ctn, Me.Port)
+        Return Me.CT_init(Me._ctn, Me.Port)
     End Function
 
     Public Function CloseReader() As Integer
@@ -127,7 +127,7 @@ Partial Public Class CardTerminal
             lenr = 2048
             If Not data Is Nothing Then
                 ' Example: 300 bytes collected gives 1 and 44.
-                cmd(2) = CByte(data.Length \ 256)   'SW1
+                cmd(2) = CByte(data.Length \ 256)
                 cmd(3) = CByte(data.Length Mod 256)
             End If
 
